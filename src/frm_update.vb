@@ -172,7 +172,7 @@ Public Class frm_update
 
 
             Dim FileSave As String
-            FileSave = "ftp://ftp.updates.example" & ftp_location_file
+            FileSave = My.Settings.UpdateServer & ftp_location_file
             Dim myFtpWebRequest As System.Net.FtpWebRequest 'FTPWebRequest object  
             myFtpWebRequest = WebRequest.Create(FileSave)
             myFtpWebRequest.Credentials = New NetworkCredential(GB_username, Gb_Password)
