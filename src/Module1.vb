@@ -69,48 +69,48 @@ Module Module1
 
     Public Function UnzipFile(ByVal zipfilename As String) As String()
 
-        Dim s As New ZipInputStream(File.OpenRead(zipfilename))
-        Dim theEntry As ZipEntry
-        Dim filestow(0) As String
-        Static UnzippedFile As String
-        Dim filecount As Integer = 0
-        While True
-            theEntry = s.GetNextEntry()
-            If theEntry Is Nothing Then
-                Exit While
-            End If
-            If theEntry.Size > 0 Then
-                Dim fileName As String = theEntry.Name
-                If fileName <> String.Empty Then
-                    UnzippedFile = GetTempPath() + Path.GetFileName(fileName)
+        Using s As New ZipInputStream(File.OpenRead(zipfilename))
+            Dim theEntry As ZipEntry
+            Dim filestow(0) As String
+            Static UnzippedFile As String
+            Dim filecount As Integer = 0
+            While True
+                theEntry = s.GetNextEntry()
+                If theEntry Is Nothing Then
+                    Exit While
+                End If
+                If theEntry.IsFile AndAlso theEntry.Size <> 0 Then
+                    Dim fileName As String = theEntry.Name
+                    If fileName <> String.Empty Then
+                        UnzippedFile = GetTempPath() + Path.GetFileName(fileName)
 
-                    Dim streamWriter As FileStream = File.Create(UnzippedFile)
-                    Dim size As Integer = 2048
-                    Dim data(size) As Byte
-                    While True
-                        size = s.Read(data, 0, data.Length)
-                        If size > 0 Then
-                            streamWriter.Write(data, 0, size)
-                        Else
-                            Exit While
-                        End If
-                    End While
-                    streamWriter.Close()
-                    filecount = filecount + 1
-                    ReDim Preserve filestow(filecount)
-                    filestow(filecount) = UnzippedFile
+                        Using streamWriter As FileStream = File.Create(UnzippedFile)
+                            Dim size As Integer = 2048
+                            Dim data(size) As Byte
+                            While True
+                                size = s.Read(data, 0, data.Length)
+                                If size > 0 Then
+                                    streamWriter.Write(data, 0, size)
+                                Else
+                                    Exit While
+                                End If
+                            End While
+                        End Using
+                        filecount = filecount + 1
+                        ReDim Preserve filestow(filecount)
+                        filestow(filecount) = UnzippedFile
 
+
+                    End If
 
                 End If
-
+            End While
+            If filecount > 0 Then
+                Return filestow
+            Else
+                Return filestow
             End If
-        End While
-        s.Close()
-        If filecount > 0 Then
-            Return filestow
-        Else
-            Return filestow
-        End If
+        End Using
 
 
     End Function

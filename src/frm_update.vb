@@ -31,9 +31,10 @@ Public Class frm_update
                     Status("Closing..")
                     If isProcessRunning(caller_name, True) Then
                         Status("Restoring..")
-                        Restorefile(myfiles, caller_filename)
-                        Status("Rerun..")
-                        Shell(caller_filename, AppWinStyle.NormalFocus)
+                        If Restorefile(myfiles, caller_filename) Then
+                            Status("Rerun..")
+                            Shell(caller_filename, AppWinStyle.NormalFocus)
+                        End If
                         Me.Close()
                     Else
                         Me.Close()
@@ -70,6 +71,7 @@ Public Class frm_update
                     For instance = 0 To Processes.Length - 1
                         Try
                             Processes(instance).Kill()
+                            Processes(instance).WaitForExit()
                         Catch ex As Exception
                             MsgBox("An error occurred while trying to kill the processes." & vbCrLf & ex.ToString())
                             Return False
@@ -92,6 +94,7 @@ Public Class frm_update
             Myp = Process.GetProcessById(proc_id)
             MsgBox(Myp.ProcessName)
             Myp.Kill()
+            Myp.WaitForExit()
             Return True
         Catch ex As Exception
             MsgBox(ex.ToString)
@@ -105,6 +108,10 @@ Public Class frm_update
         Dim values() As Object = Split(mystring_raw, vbCrLf)
         Me.Cursor = Cursors.WaitCursor
         Try
+            If FileContents <> "" Then
+                MsgBox(FileContents)
+                Return False
+            End If
             For i As Integer = 0 To UBound(values)
 
                 a_line = values(i)
@@ -140,7 +147,7 @@ Public Class frm_update
         Dim totBytes As Long = 0
 
         Dim myHttpWebPageReq As System.Net.HttpWebRequest
-        myHttpWebPageReq = WebRequest.Create("http://www.updates.example/Download/Converter.exe")
+        myHttpWebPageReq = WebRequest.Create("https://www.updates.example/Download/Converter.exe")
         myHttpWebPageReq.Credentials = New NetworkCredential(GB_username, Gb_Password)
         myHttpWebPageReq.KeepAlive = True
         Using myHttpWebPageResp As Net.HttpWebResponse = myHttpWebPageReq.GetResponse()
@@ -178,6 +185,7 @@ Public Class frm_update
             myFtpWebRequest.Credentials = New NetworkCredential(GB_username, Gb_Password)
             myFtpWebRequest.KeepAlive = False
             myFtpWebRequest.UseBinary = True
+            myFtpWebRequest.EnableSsl = True
             myFtpWebRequest.Method = System.Net.WebRequestMethods.Ftp.DownloadFile
             Using ftpFileStream As Net.FtpWebResponse = myFtpWebRequest.GetResponse()
                 Using myFtpStream As System.IO.Stream = ftpFileStream.GetResponseStream()

@@ -1,6 +1,7 @@
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
+Imports System.Security.Cryptography.X509Certificates
 Imports System.Globalization
 Imports System.Threading
 Imports ICSharpCode.SharpZipLib.Zip
@@ -79,6 +80,31 @@ Public Class UpdaterTests
     End Sub
 
     <Fact>
+    Public Sub EndingTheCallerWaitsUntilItsProgramCanBeReplaced()
+        Dim callerName As String = "k" & Guid.NewGuid().ToString("N").Substring(0, 10)
+        Dim program As String = Path.Combine(Path.GetTempPath(), callerName)
+        File.Copy("/bin/sleep", program)
+        Run("chmod", "+x """ & program & """").WaitForExit()
+        Dim caller As Process = Process.Start(program, "120")
+        Try
+            For tries As Integer = 1 To 100
+                If Process.GetProcessesByName(callerName).Length > 0 Then Exit For
+                Thread.Sleep(50)
+            Next
+            Assert.False(caller.HasExited)
+            ' Looked at straight after the call: by then the caller must have ended.
+            Using form As New frm_update
+                Assert.True(form.isProcessRunning(callerName, True))
+                Assert.True(caller.HasExited)
+            End Using
+            File.Copy("/bin/true", program, True)
+        Finally
+            If Not caller.HasExited Then caller.Kill()
+            File.Delete(program)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub WholeUpdateReplacesTheFilesAndRestartsTheCaller()
         Dim tag As String = Guid.NewGuid().ToString("N").Substring(0, 10)
         Dim work As String = Path.Combine(Path.GetTempPath(), "upd" & tag)
@@ -101,7 +127,14 @@ Public Class UpdaterTests
         listener.Start()
         Dim port As Integer = CType(listener.LocalEndpoint, IPEndPoint).Port
         listener.Stop()
-        Dim ftp As Process = Run("/usr/bin/python3", "-m pyftpdlib -i 127.0.0.1 -p " & port & " -d """ & ftpDir & """ -u bob -P secret")
+        ' The stand-in server asks for TLS with a certificate made here, which this test alone trusts.
+        Dim cert As String = Path.Combine(work, "cert.pem"), key As String = Path.Combine(work, "key.pem")
+        Run("openssl", "req -x509 -newkey rsa:2048 -nodes -days 1 -subj /CN=127.0.0.1 -addext subjectAltName=IP:127.0.0.1 -keyout """ &
+            key & """ -out """ & cert & """").WaitForExit()
+        Dim trusted As String = X509Certificate.CreateFromCertFile(cert).GetCertHashString()
+        ServicePointManager.ServerCertificateValidationCallback = Function(sender, certificate, chain, errors) certificate.GetCertHashString() = trusted
+        Dim stub As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs", "ftps_server.py")
+        Dim ftp As Process = Run("/usr/bin/python3", """" & stub & """ " & port & " """ & ftpDir & """ bob secret """ & cert & """ """ & key & """")
         Try
             For tries As Integer = 1 To 100
                 Try
@@ -135,6 +168,7 @@ Public Class UpdaterTests
             Assert.True(File.Exists(mark))
         Finally
             ftp.Kill()
+            ServicePointManager.ServerCertificateValidationCallback = Nothing
             If Not caller.HasExited Then caller.Kill()
             Directory.Delete(work, True)
         End Try
