@@ -85,6 +85,8 @@ Public Class UpdaterTests
         Dim program As String = Path.Combine(Path.GetTempPath(), callerName)
         File.Copy("/bin/sleep", program)
         Run("chmod", "+x """ & program & """").WaitForExit()
+        ' Process.Start and not Run: under Mono the HasExited check below catches an early return
+        ' far more often for a caller started without redirection.
         Dim caller As Process = Process.Start(program, "120")
         Try
             For tries As Integer = 1 To 100
