@@ -19,7 +19,7 @@ Module Module1
             Gb_Password = args(3).ToString
             Dim update_form As New frm_update
             update_form.Show()
-            update_form.StartUPdate()
+            update_form.StartUpdate()
         End If
     End Sub
 

@@ -10,7 +10,7 @@ Public Class frm_update
         Me.lbl_status.Refresh()
         Doevents()
     End Sub
-    Public Sub StartUPdate()
+    Public Sub StartUpdate()
         Dim file_to_download As String = ""
         Dim caller_name As String = ""
         Dim caller_filename As String = ""

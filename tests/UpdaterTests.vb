@@ -156,7 +156,7 @@ Public Class UpdaterTests
             Module1.Gb_Password = "secret"
             Dim update_form As New frm_update
             update_form.Show()
-            update_form.StartUPdate()
+            update_form.StartUpdate()
 
             Assert.True(caller.WaitForExit(10000))
             Assert.Equal("new a", File.ReadAllText(Path.Combine(appDir, nameA)))
