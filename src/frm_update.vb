@@ -52,7 +52,7 @@ Public Class frm_update
             Me.Cursor = Cursors.Default
         End Try
     End Sub
-    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frm_update_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
     End Sub
     Function isProcessRunning(ByVal proc As String, ByVal endprocess As Boolean, Optional ByVal MachineName As String = "") As Boolean
         'proc = process name
