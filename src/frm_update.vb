@@ -18,7 +18,7 @@ Public Class frm_update
         Dim process_id_to_kill As Integer
         Try
             Status("Reading..")
-            If ManipulateFile(GB_filename, file_to_download, process_id_to_kill, caller_name, caller_filename) Then
+            If ReadInfoFile(GB_filename, file_to_download, process_id_to_kill, caller_name, caller_filename) Then
                 Doevents()
 
                 Dim Temp_filename As String = IO.Path.GetTempFileName()
@@ -101,24 +101,24 @@ Public Class frm_update
             Return False
         End Try
     End Function
-    Private Function ManipulateFile(ByVal filename As String, ByRef file_to_download As String, ByRef process_id_to_kill As Integer, ByRef caller_name As String, ByRef caller_filename As String) As Boolean
+    Private Function ReadInfoFile(ByVal filename As String, ByRef file_to_download As String, ByRef process_id_to_kill As Integer, ByRef caller_name As String, ByRef caller_filename As String) As Boolean
         Dim a_line As String
-        Dim FileContents As String = ""
-        Dim mystring_raw As String = Module1.GetFileContents(filename, FileContents)
-        Dim values() As Object = Split(mystring_raw, vbCrLf)
+        Dim read_error As String = ""
+        Dim file_contents As String = Module1.GetFileContents(filename, read_error)
+        Dim values() As Object = Split(file_contents, vbCrLf)
         Me.Cursor = Cursors.WaitCursor
         Try
-            If FileContents <> "" Then
-                MsgBox(FileContents)
+            If read_error <> "" Then
+                MsgBox(read_error)
                 Return False
             End If
             For i As Integer = 0 To UBound(values)
 
                 a_line = values(i)
-                Dim aa As Integer = InStr(a_line, "=")
-                If aa > 0 Then
-                    Dim myname As Object = Trim(LCase(Mid(a_line, 1, aa - 1)))
-                    Dim myvalue As String = Mid(a_line, aa + 1, 500)
+                Dim equals_pos As Integer = InStr(a_line, "=")
+                If equals_pos > 0 Then
+                    Dim myname As Object = Trim(LCase(Mid(a_line, 1, equals_pos - 1)))
+                    Dim myvalue As String = Mid(a_line, equals_pos + 1, 500)
                     If myname = "hwnd" Then
                         process_id_to_kill = CInt(myvalue)
 
