@@ -71,7 +71,7 @@ Module Module1
 
         Using s As New ZipInputStream(File.OpenRead(zipfilename))
             Dim theEntry As ZipEntry
-            Dim filestow(0) As String
+            Dim unzipped_files(0) As String
             Static UnzippedFile As String
             Dim filecount As Integer = 0
             While True
@@ -97,19 +97,15 @@ Module Module1
                             End While
                         End Using
                         filecount = filecount + 1
-                        ReDim Preserve filestow(filecount)
-                        filestow(filecount) = UnzippedFile
+                        ReDim Preserve unzipped_files(filecount)
+                        unzipped_files(filecount) = UnzippedFile
 
 
                     End If
 
                 End If
             End While
-            If filecount > 0 Then
-                Return filestow
-            Else
-                Return filestow
-            End If
+            Return unzipped_files
         End Using
 
 
