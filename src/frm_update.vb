@@ -178,17 +178,17 @@ Public Class frm_update
         Try
 
 
-            Dim FileSave As String
-            FileSave = My.Settings.UpdateServer & ftp_location_file
+            Dim ftp_url As String
+            ftp_url = My.Settings.UpdateServer & ftp_location_file
             Dim myFtpWebRequest As System.Net.FtpWebRequest 'FTPWebRequest object  
-            myFtpWebRequest = WebRequest.Create(FileSave)
+            myFtpWebRequest = WebRequest.Create(ftp_url)
             myFtpWebRequest.Credentials = New NetworkCredential(GB_username, Gb_Password)
             myFtpWebRequest.KeepAlive = False
             myFtpWebRequest.UseBinary = True
             myFtpWebRequest.EnableSsl = True
             myFtpWebRequest.Method = System.Net.WebRequestMethods.Ftp.DownloadFile
-            Using ftpFileStream As Net.FtpWebResponse = myFtpWebRequest.GetResponse()
-                Using myFtpStream As System.IO.Stream = ftpFileStream.GetResponseStream()
+            Using myFtpWebResponse As Net.FtpWebResponse = myFtpWebRequest.GetResponse()
+                Using myFtpStream As System.IO.Stream = myFtpWebResponse.GetResponseStream()
                     Using myFileStream As New IO.FileStream(tmp_filename, System.IO.FileMode.Create)
                         Dim nReadBytes() As Byte = New Byte(2047) {}
                         Dim numBytesRead As Integer = 0
@@ -209,7 +209,7 @@ Public Class frm_update
                     End Using
                     myFtpStream.Close()
                 End Using
-                ftpFileStream.Close()
+                myFtpWebResponse.Close()
             End Using
 
         Catch ex As Exception
