@@ -197,7 +197,7 @@ Public Class frm_update
                         Do
                             numBytesRead = myFtpStream.Read(nReadBytes, 0, nReadBytes.Length)
                             totBytes += numBytesRead
-                            Status("Downloading.." & SetBytes(totBytes))
+                            Status("Downloading.." & FormatBytes(totBytes))
 
                             myFileStream.Write(nReadBytes, 0, numBytesRead)
 
@@ -220,7 +220,7 @@ Public Class frm_update
         End Try
         Return True
     End Function
-    Public Function SetBytes(ByVal bytes As Integer) As String
+    Public Function FormatBytes(ByVal bytes As Integer) As String
         Dim Result As String = "0 Bytes"
         Try
             If (bytes >= 1073741824) Then

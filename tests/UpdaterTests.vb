@@ -37,16 +37,16 @@ Public Class UpdaterTests
     End Sub
 
     <Fact>
-    Public Sub SetBytesPicksTheUnitAtEachBoundary()
+    Public Sub FormatBytesPicksTheUnitAtEachBoundary()
         Thread.CurrentThread.CurrentCulture = CultureInfo.InvariantCulture
         Using form As New frm_update
-            Assert.Equal("0 Bytes", form.SetBytes(0))
-            Assert.Equal("1023 Bytes", form.SetBytes(1023))
-            Assert.Equal("1.00 KB", form.SetBytes(1024))
-            Assert.Equal("1024.00 KB", form.SetBytes(1048575))
-            Assert.Equal("1.00 MB", form.SetBytes(1048576))
-            Assert.Equal("1024.00 MB", form.SetBytes(1073741823))
-            Assert.Equal("1.00 GB", form.SetBytes(1073741824))
+            Assert.Equal("0 Bytes", form.FormatBytes(0))
+            Assert.Equal("1023 Bytes", form.FormatBytes(1023))
+            Assert.Equal("1.00 KB", form.FormatBytes(1024))
+            Assert.Equal("1024.00 KB", form.FormatBytes(1048575))
+            Assert.Equal("1.00 MB", form.FormatBytes(1048576))
+            Assert.Equal("1024.00 MB", form.FormatBytes(1073741823))
+            Assert.Equal("1.00 GB", form.FormatBytes(1073741824))
         End Using
     End Sub
 
