@@ -232,7 +232,7 @@ Public Class frm_update
                 Result = Format((bytes / 1024), "#0.00") & " KB"
 
             ElseIf (bytes < 1024) Then
-                Result = Fix(bytes) & " Bytes"
+                Result = bytes & " Bytes"
             End If
         Catch ex As Exception
             MsgBox(ex.Message)
