@@ -28,14 +28,14 @@ Module Module1
         Application.DoEvents()
     End Sub
     Public Function Restorefile(ByVal a_filename As String(), ByVal caller_filename As String) As Boolean
-        Dim dest_filename As String = ""
+        Dim dest_folder As String = ""
         Try
-            dest_filename = IO.Path.GetDirectoryName(caller_filename)
+            dest_folder = IO.Path.GetDirectoryName(caller_filename)
             Dim i As Integer
             For i = 1 To UBound(a_filename)
                 Dim a_file As Object = a_filename(i)
                 Dim file_only As String = IO.Path.GetFileName(a_file)
-                Dim real_dest_filename As String = dest_filename & "\" & file_only
+                Dim real_dest_filename As String = dest_folder & "\" & file_only
                 FileCopy(a_file, real_dest_filename)
             Next
             For i = 1 To UBound(a_filename)
