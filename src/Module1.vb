@@ -14,9 +14,9 @@ Module Module1
         If args Is Nothing OrElse args.Length <> 4 Then
             Console.WriteLine("Syntax error.")
         Else
-            GB_filename = args(1).ToString
-            GB_username = args(2).ToString
-            Gb_Password = args(3).ToString
+            GB_filename = args(1)
+            GB_username = args(2)
+            Gb_Password = args(3)
             Dim update_form As New frm_update
             update_form.Show()
             update_form.StartUpdate()
