@@ -27,19 +27,19 @@ Module Module1
     Public Sub Doevents()
         Application.DoEvents()
     End Sub
-    Public Function Restorefile(ByVal a_filename As String(), ByVal caller_filename As String) As Boolean
+    Public Function Restorefile(ByVal filenames As String(), ByVal caller_filename As String) As Boolean
         Dim dest_folder As String = ""
         Try
             dest_folder = IO.Path.GetDirectoryName(caller_filename)
             Dim i As Integer
-            For i = 1 To UBound(a_filename)
-                Dim a_file As Object = a_filename(i)
+            For i = 1 To UBound(filenames)
+                Dim a_file As Object = filenames(i)
                 Dim file_only As String = IO.Path.GetFileName(a_file)
                 Dim real_dest_filename As String = dest_folder & "\" & file_only
                 FileCopy(a_file, real_dest_filename)
             Next
-            For i = 1 To UBound(a_filename)
-                Dim a_file As Object = a_filename(i)
+            For i = 1 To UBound(filenames)
+                Dim a_file As Object = filenames(i)
                 If IO.File.Exists(a_file) Then
                     Kill(a_file)
                 End If
