@@ -89,7 +89,6 @@ Public Class frm_update
     End Function
     Function KillProcess(ByVal proc_id) As Boolean
         Dim Myp As System.Diagnostics.Process
-        Dim i As Integer = 0
         Try
             Myp = Process.GetProcessById(proc_id)
             MsgBox(Myp.ProcessName)
